@@ -61,7 +61,17 @@ Public MustInherit Class IPClientInterface
 
 #End Region
 
+    Public Sub New(channelID As Object, ByRef mySupportedIDs As List(Of Integer))
+        MyBase.New()
+        myChannel = channelID
+        supportedIDs = mySupportedIDs
+        ' Enabled once the connection is complete.
+        commTmr = New System.Timers.Timer(cStandardTimeoutValue)
+        AddHandler commTmr.Elapsed, AddressOf CommTimeout
+    End Sub
+
     Protected Sub RaiseStatusChangedEvent(status As ClientStatusEnum, ByRef client As IPClientInterface)
+        IPConnectionManager.WriteLineToDebugFile("Client " & serverAddress.ToString() & ":" & serverPort & ": " & status.ToString())
         RaiseEvent StatusChanged(status, client)
     End Sub
     ''' <summary>

@@ -35,16 +35,21 @@ Public Class IPConnectionManager
     Private serverList As List(Of IPServerInterface)
 
     Private Shared fWriter As StreamWriter
+    ' The library's threads write at once, and one manager's Dispose may close the file meanwhile.
+    Private Shared ReadOnly fWriterLock As New Object
+    Private openedLog As Boolean = False
 
     ''' <summary>
     ''' Prefixes each line with the local time to milliseconds. Does nothing while fWriter is
     ''' Nothing.
     ''' </summary>
     Friend Shared Sub WriteLineToDebugFile(line As String)
-        If (Not IsNothing(fWriter)) Then
-            line = line.Insert(0, System.DateTime.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss:fff tt") & " :  ")
-            fWriter.WriteLine(line)
-        End If
+        SyncLock fWriterLock
+            If (Not IsNothing(fWriter)) Then
+                line = line.Insert(0, System.DateTime.Now.ToString("ddd MMM dd,yyyy  hh:mm:ss:fff tt") & " :  ")
+                fWriter.WriteLine(line)
+            End If
+        End SyncLock
 
     End Sub
 
@@ -54,6 +59,13 @@ Public Class IPConnectionManager
         clientList = New List(Of IPClientInterface)()
         serverList = New List(Of IPServerInterface)()
 
+        If (Not IsNothing(logDir)) Then
+            SyncLock fWriterLock
+                fWriter = New StreamWriter(Path.Combine(logDir, "IPConnectionLib.log"), True)
+                fWriter.AutoFlush = True
+                openedLog = True
+            End SyncLock
+        End If
     End Sub
 
     ' Client Connections are Created Here
@@ -111,6 +123,13 @@ Public Class IPConnectionManager
                     For Each server In serverList
                         server.Dispose()
                     Next
+                End If
+
+                If (openedLog) Then
+                    SyncLock fWriterLock
+                        fWriter.Close()
+                        fWriter = Nothing
+                    End SyncLock
                 End If
 
 

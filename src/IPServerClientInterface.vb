@@ -75,6 +75,7 @@ Public MustInherit Class IPServerClientInterface
         MyBase.New(rxCollection)
         Me.theClient = theClient
         Me.parent = parent
+        ep = Me.theClient.Client.RemoteEndPoint
         supportedIDs = New List(Of Integer)
         msgRxCollection = rxCollection
 

@@ -19,6 +19,10 @@ Public Class UDPClientClass
             client = New UdpClient()
             Me.serverAddress = serverAddress
             Me.serverPort = serverPort
+            controlThreadID = New Thread(AddressOf Me.ControlThread)
+            controlThreadID.Name = "UDP Client Control Thread"
+            controlThreadID.Start()
+            Return True
         Catch ex As Exception
 
         End Try
@@ -28,5 +32,32 @@ Public Class UDPClientClass
         MyBase.New(channelID, mySupportedIDs)
         protocolType = IPConnectionManager.ProtocolTypeEnum.UDP_PROTOCOL
     End Sub
+
+    ''' <summary>
+    ''' Sends each message that SendData queues as one datagram to the address and port given to
+    ''' OpenConnection.
+    ''' </summary>
+    Protected Overrides Sub ControlThread()
+        Dim msg As IPMsgType = Nothing
+        Do
+            ' As in TXThread, the 500 ms wait lets the loop recheck killThreads.
+            If (msgTxCollection.TryTake(msg, 500)) Then
+                Try
+                    client.Send(msg.data, msg.Count, New IPEndPoint(serverAddress, serverPort))
+                Catch ex As Exception
+                    Console.WriteLine(ex)
+                End Try
+            End If
+        Loop Until killThreads
+    End Sub
+
+    ' Nothing is received over UDP.
+    Protected Overrides Sub ProcessRXMessages(ByRef data() As Byte)
+    End Sub
+
+    Public Overrides Function CloseConnection() As Boolean
+        client.Close()
+        Return True
+    End Function
 
 End Class
