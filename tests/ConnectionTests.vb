@@ -174,8 +174,9 @@ Public Class UDPClientTests
 
     <Fact>
     Public Sub EachMessageIsOneDatagram()
-        Using receiver As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)), client As New UDPClientClass(1, New List(Of Integer))
+        Using receiver As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)), client As New UDPClientClass(1, New List(Of Integer)), manager As New IPConnectionManager()
             Dim port = CType(receiver.Client.LocalEndPoint, IPEndPoint).Port
+            Assert.Null(manager.CreateClientConnection(IPConnectionManager.ProtocolTypeEnum.UDP_PROTOCOL, IPAddress.Loopback, port, New List(Of Integer)))
             receiver.Client.ReceiveTimeout = 5000
             Assert.True(client.OpenConnection(IPAddress.Loopback, port))
             client.SendData({10, 0, 1})
