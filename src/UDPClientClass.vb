@@ -11,8 +11,8 @@ Public Class UDPClientClass
     Public Overrides ReadOnly Property protocolType As IPConnectionManager.ProtocolTypeEnum
 
     ''' <summary>
-    ''' Only creates the socket and stores the target address and port. Nothing is sent or connected
-    ''' here.
+    ''' Creates the socket, stores the target address and port and starts the thread that sends.
+    ''' Nothing is sent or connected here.
     ''' </summary>
     Public Overrides Function OpenConnection(serverAddress As Net.IPAddress, serverPort As Integer) As Boolean
         Try
