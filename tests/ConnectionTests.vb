@@ -68,7 +68,6 @@ Public Class ClientTests
             Dim client = manager.CreateClientConnection(TCP, IPAddress.Loopback, port, New List(Of Integer) From {10, 11})
             ' A handler added after CreateClientConnection returns may miss CONNECTION_OK.
             Assert.True(SpinWait.SpinUntil(Function() client.MySupportedIDs.SequenceEqual({10}), 5000))
-            Assert.Equal({10}, client.MySupportedIDs)
             Dim serverClient As IPServerClientInterface = Nothing
             Assert.True(connected.TryTake(serverClient, 5000))
             Dim serverReceived = WatchMessages(serverClient)
