@@ -167,6 +167,10 @@ Public MustInherit Class IPInterfaceClass
                             ' Raised on this receive thread, so no further reads happen until all
                             ' handlers return.
                             RaiseEvent MsgReceived(msg)
+                        Else
+                            ' No bytes: the other side has closed. Closing this end too lets the
+                            ' Connected check above see it.
+                            theClient.Close()
                         End If
 
                     Catch ex As System.Exception

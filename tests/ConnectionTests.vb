@@ -35,6 +35,15 @@ Public Class ServerTests
             Dim removed As IPServerClientInterface = Nothing
             Assert.True(disconnected.TryTake(removed, 5000))
             Assert.Same(serverClient, removed)
+
+            ' A client that closes its end is seen as closed, not read from again and again.
+            Using closing As New TcpClient()
+                closing.Connect(IPAddress.Loopback, port)
+                Dim closingClient As IPServerClientInterface = Nothing
+                Assert.True(connected.TryTake(closingClient, 5000))
+                closing.Close()
+                Assert.True(SpinWait.SpinUntil(Function() Not CType(closingClient.Client, TcpClient).Connected, 5000))
+            End Using
         End Using
     End Sub
 
