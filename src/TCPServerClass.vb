@@ -21,7 +21,7 @@ Public Class TCPServerClass
         Do
             oldState = serverState
             ' The first two states each run once. After that the loop stays in
-            ' SERVER_CREATION_COMPLETE and accepts clients.
+            ' SERVER_CREATION_COMPLETE and accepts clients, or ends on SERVER_CREATION_FAILED.
             Select Case serverState
                 Case ServerStateEnum.INITIALIZING
                     'Update the server state and create a server port to listen for new client connections
@@ -30,9 +30,15 @@ Public Class TCPServerClass
                 Case ServerStateEnum.CREATING_SERVER_PORT
                     'Create a new server.
                     server = New TcpListener(System.Net.IPAddress.Any, myPort)
-                    If Not IsNothing(server) Then
+                    Try
                         'Start the new server
                         server.Start()
+                    Catch ex As SocketException
+                        ' For example, the port is in use: no server is left to listen.
+                        Console.WriteLine("Server could not listen: " + ex.Message)
+                        server = Nothing
+                    End Try
+                    If Not IsNothing(server) Then
                         'Update the local information
                         Dim localBinding As System.Net.IPEndPoint
                         localBinding = server.LocalEndpoint
@@ -44,6 +50,8 @@ Public Class TCPServerClass
                         RaiseServerStatusChangedEvent(serverState)
                     Else
                         serverState = ServerStateEnum.SERVER_CREATION_FAILED
+                        ' Nothing is left to do, so the thread ends.
+                        killThreads = True
                         RaiseServerStatusChangedEvent(serverState)
                     End If
                 Case ServerStateEnum.SERVER_CREATION_COMPLETE

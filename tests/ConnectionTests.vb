@@ -44,6 +44,13 @@ Public Class ServerTests
                 closing.Close()
                 Assert.True(SpinWait.SpinUntil(Function() Not CType(closingClient.Client, TcpClient).Connected, 5000))
             End Using
+
+            ' A second server on the port in use fails and says so.
+            Using second As New TCPServerClass(New List(Of Integer) From {10})
+                Dim secondStates = WatchServer(second)
+                second.OpenConnection(port, Nothing)
+                Assert.True(WaitFor(secondStates, IPServerInterface.ServerStateEnum.SERVER_CREATION_FAILED, 5000))
+            End Using
         End Using
     End Sub
 
