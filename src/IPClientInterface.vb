@@ -108,8 +108,8 @@ Public MustInherit Class IPClientInterface
     ''' </summary>
     Protected Function SendMsgIDsMessage(ByRef supportedIDs As List(Of Integer)) As Boolean
         Dim data(2 + supportedIDs.Count * 2 - 1) As Byte
-        data(0) = &H3 ' Parameter
-        data(1) = 0 ' Parameter
+        data(0) = IPConnectionManager.REQUESTED_IDS
+        data(1) = 0
         Dim index As Integer = 2
         For Each id As Integer In supportedIDs
             data(index) = (id) And &HFF
@@ -123,8 +123,8 @@ Public MustInherit Class IPClientInterface
 
     Protected Function SendMsgDisconnectRequest() As Boolean
         Dim data(2) As Byte
-        data(0) = &H5 ' Parameter
-        data(1) = 0 ' Parameter
+        data(0) = IPConnectionManager.CLIENT_DISCONNECTING
+        data(1) = 0
         data(2) = &HFC
 
         Return SendData(data)

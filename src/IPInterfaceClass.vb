@@ -95,16 +95,16 @@ Public MustInherit Class IPInterfaceClass
     ''' </summary>
     Protected Function SendMsgPingRequest() As Boolean
         Dim data(2) As Byte
-        data(0) = &H1 ' Parameter
-        data(1) = 0 ' Parameter
+        data(0) = IPConnectionManager.IP_PING
+        data(1) = 0
         data(2) = &HFE
         Return SendData(data)
     End Function
 
     Protected Function SendMsgPingResponse() As Boolean
         Dim data(2) As Byte
-        data(0) = &H2 ' Parameter
-        data(1) = 0 ' Parameter
+        data(0) = IPConnectionManager.IP_PING_RESPONSE
+        data(1) = 0
         data(2) = &HFD
 
         Return SendData(data)

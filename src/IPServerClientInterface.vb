@@ -125,8 +125,8 @@ Public MustInherit Class IPServerClientInterface
     ''' </summary>
     Protected Function SendMsgIDsMessage(ByRef supportedIDs As List(Of Integer)) As Boolean
         Dim data(2 + supportedIDs.Count * 2 - 1) As Byte
-        data(0) = &H4 ' Parameter
-        data(1) = 0 ' Parameter
+        data(0) = IPConnectionManager.SUPPORTED_ID_RESPONSE
+        data(1) = 0
         Dim index As Integer = 2
         For Each id As Integer In supportedIDs
             data(index) = (id) And &HFF

@@ -78,14 +78,14 @@ Public Class TCPServerClientClass
         End If
 
         ' Any received message restarts the 60-second timer and clears the timeout state.
-        commTmr.Interval = 60000
+        commTmr.Interval = cTimeoutValue
         timeoutState = TIMEOUT_STATE_ENUM.TIMEOUT_NONE
         Select Case GetMsgID(data)
-            Case 1
+            Case IPConnectionManager.IP_PING
                 SendMsgPingResponse()
-            Case 2
+            Case IPConnectionManager.IP_PING_RESPONSE
                 'Ignore this message
-            Case 3
+            Case IPConnectionManager.REQUESTED_IDS
                 Dim supportedIDListEndpoint As System.Net.IPEndPoint
                 supportedIDListEndpoint = theClient.Client.RemoteEndPoint
                 Dim ID As Integer
@@ -115,8 +115,8 @@ Public Class TCPServerClientClass
                     connectionWaitHandle.Set()
                 End If
 
-            Case 4
-            Case 5
+            Case IPConnectionManager.SUPPORTED_ID_RESPONSE
+            Case IPConnectionManager.CLIENT_DISCONNECTING
                 ' Message 5 only flags the client for removal.
                 requestRemoval = True
                 Dim theRemote As System.Net.IPEndPoint
