@@ -135,7 +135,6 @@ Public MustInherit Class IPInterfaceClass
         ' Read never fills more than ReceiveBufferSize. Throws if theClient is Nothing when the
         ' thread starts.
         Dim data(theClient.ReceiveBufferSize) As Byte
-        Dim dummy As String = Nothing
 
         Do
             If (Not IsNothing(theClient)) AndAlso (Not theClient.Connected) Then

@@ -17,9 +17,7 @@ Public Class TCPServerClass
     End Sub
 
     Protected Overrides Sub ControlThread()
-        Dim oldState As ServerStateEnum
         Do
-            oldState = serverState
             ' The first two states each run once. After that the loop stays in
             ' SERVER_CREATION_COMPLETE and accepts clients, or ends on SERVER_CREATION_FAILED.
             Select Case serverState

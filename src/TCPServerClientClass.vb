@@ -86,8 +86,6 @@ Public Class TCPServerClientClass
             Case IPConnectionManager.IP_PING_RESPONSE
                 'Ignore this message
             Case IPConnectionManager.REQUESTED_IDS
-                Dim supportedIDListEndpoint As System.Net.IPEndPoint
-                supportedIDListEndpoint = theClient.Client.RemoteEndPoint
                 Dim ID As Integer
                 Dim numMessages As Integer
                 ' The IDs follow a 2-byte header as 2-byte little-endian pairs. For example,
