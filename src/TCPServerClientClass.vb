@@ -51,14 +51,14 @@ Public Class TCPServerClientClass
                     End If
 
                 Case ClientStateEnum.CONNECTION_CREATED
-                    Dim rxSupportedIDsList As New List(Of Integer)
+                    Dim agreedIDs As New List(Of Integer)
                     ' Reply only with IDs that both the client requested and the server supports.
                     For Each ID In supportedIDs
                         If ((parent.MySupportedIDs.Contains(ID))) Then
-                            rxSupportedIDsList.Add(ID)
+                            agreedIDs.Add(ID)
                         End If
                     Next
-                    SendMsgIDsMessage(rxSupportedIDsList)
+                    SendMsgIDsMessage(agreedIDs)
                     connectionState = ClientStateEnum.CONNECTION_COMPLETE
                 Case ClientStateEnum.CONNECTION_COMPLETE
             End Select
@@ -87,11 +87,11 @@ Public Class TCPServerClientClass
                 'Ignore this message
             Case IPConnectionManager.REQUESTED_IDS
                 Dim ID As Integer
-                Dim numMessages As Integer
+                Dim numIDs As Integer
                 ' The IDs follow a 2-byte header as 2-byte little-endian pairs. For example,
                 ' data(2)=&H2C and data(3)=&H01 give ID 300. An odd trailing byte is ignored.
-                numMessages = (data.Length - 2) \ 2
-                For i = 0 To numMessages - 1
+                numIDs = (data.Length - 2) \ 2
+                For i = 0 To numIDs - 1
                     ID = (CInt(data(3 + i * 2)) << 8) + (data(2 + i * 2))
                     ' Repeated IDs are kept only once.
                     If Not supportedIDs.Contains(ID) Then
